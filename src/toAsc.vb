@@ -1,0 +1,276 @@
+Module toAsc
+    Private a, n, ofile, file1, x1, x3, z, out1, str1 As String
+    Private T(116) As String, x(8) As Double, T3(6) As String, T4(30) As String, T5(37) As String,
+        filewriter2 As IO.StreamWriter,
+        a13 As Integer, a2 As Integer, isuni As Integer, x2 As Integer, y As Double,
+        a3 As Integer, xx As Integer, f1 As Integer, tfix As Integer
+    Private _file As String
+
+    Public Function GWRead(ByVal InputFile As String) As String
+        ' Module fields keep their values between calls, so the collected listing is cleared here
+        ' before each run.
+        str1 = ""
+
+        _file = InputFile
+
+        T = New String() {"", "END", "FOR", "NEXT", "DATA", "INPUT", "DIM", "READ", "LET",
+            "GOTO", "RUN", "IF", "RESTORE", "GOSUB", "RETURN", "REM", "STOP", "PRINT",
+            "CLEAR", "LIST", "NEW", "ON", "WAIT", "DEF", "POKE", "CONT", "NU", "NU",
+            "OUT", "LPRINT", "LLIST", "NU", "WIDTH", "ELSE", "TRON", "TROFF", "SWAP",
+            "ERASE", "EDIT", "ERROR", "RESUME", "DELETE", "AUTO", "RENUM", "DEFSTR",
+            "DEFINT", "DEFSNG", "DEFDBL", "LINE", "WHILE", "WEND", "CALL", "NU",
+            "NU", "NU", "WRITE", "OPTION", "RANDOMIZE", "OPEN", "CLOSE", "LOAD",
+            "MERGE", "SAVE", "COLOR", "CLS", "MOTOR", "BSAVE", "BLOAD", "SOUND",
+            "BEEP", "PSET", "PRESET", "SCREEN", "KEY", "LOCATE", "NU", "TO", "THEN",
+            "TAB(", "STEP", "USR", "FN", "SPC", "NOT", "ERL", "ERR", "STRING$",
+            "USING", "INSTR", "'", "VARPTR", "CSRLIN", "POINT", "OFF", "INKEY$",
+            "NU", "NU", "NU", "NU", "NU", "NU", "NU", ">", "=", "<", "+", "-", "*", "/",
+            "^", "AND", "OR", "XOR", "EQV", "IMP", "MOD", "\"}
+        T3 = New String() {"", "CVI", "CVS", "CVD", "MKI$", "MKS$", "MKD$"}
+        T4 = New String() {"", "FILES", "FIELD", "SYSTEM", "NAME", "LSET", "RSET",
+            "KILL", "PUT", "GET", "RESET", "COMMON", "CHAIN", "DATE$", "TIME$",
+            "PAINT", "COM", "CIRCLE", "DRAW", "PLAY", "TIMER", "ERDEV", "IOCTL",
+            "CHDIR", "MKDIR", "RMDIR", "SHELL", "ENVIRON", "VIEW", "WINDOW", "PMAP"}
+        T5 = New String() {"", "LEFT$", "RIGHT$", "MID$", "SGN", "INT", "ABS", "SQR",
+            "RND", "SIN", "LOG", "EXP", "COS", "TAN", "ATN", "FRE", "INP", "POS",
+            "LEN", "STR$", "VAL", "ASC", "CHR$", "PEEK", "SPACE$", "OCT$", "HEX$",
+            "LPOS", "CINT", "CSNG", "CDBL", "FIX", "PEN", "STICK", "STRIG", "EOF",
+            "LOC", "LOF"}
+
+
+        Dim b() As Byte
+        a2 = 1 : tfix = 0 : a13 = 0 : isuni = 0
+        out1 = ofile
+        If ofile = "" Then
+            file1 = _file
+            f1 = 0
+            For a3 As Integer = Len(_file) To 1 Step -1
+                If Mid(_file, a3, 1) = "." Then f1 = a3 : Exit For
+            Next
+            ' Only the part after the last dot is dropped. With no dot, .ASC is appended to the
+            ' full name.
+            If f1 <> 0 Then file1 = Left(_file, f1 - 1)
+            out1 = file1 + ".ASC"
+        End If
+        b = My.Computer.FileSystem.ReadAllBytes(_file)
+        x1 = Text.Encoding.Default.GetString(b)
+        xx = 1
+        x3 = Mid(x1, xx, 1) : xx = xx + 1
+        ' An unprotected binary file starts with byte 255, and a protected one starts with 254.
+        If Asc(x3) <> 255 Then
+            If Asc(x3) = 254 Then
+                GWRead = "File is protected"
+            Else
+                GWRead = "no Binary GWBasic file"
+            End If
+            Exit Function
+        End If
+        filewriter2 = My.Computer.FileSystem.OpenTextFileWriter(out1, False, System.Text.Encoding.Default)
+        Do
+            x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+            x3 = Mid(x1, xx, 1) : xx = xx + 1
+            If x2 = 13 And Asc(x3) = 10 Then
+                a13 = 1
+                If tfix = 1 Then x2 = Asc(x3) : x3 = Mid(x1, xx, 1) : xx = xx + 1
+            End If
+            ' A link field of two zero bytes marks the end of the program.
+            If x2 = 0 And Asc(x3) = 0 Then
+                filewriter2.Close()
+                GWRead = str1
+                Exit Function
+            End If
+            x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Str(Asc(x3))
+            x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+            If xx < 7 And x2 = 10 And Val(n) = 13 Then
+                a13 = 1
+                If tfix = 1 Then n = Str(Asc(x3)) : x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+            End If
+            ' The line number is little-endian, so bytes 0A 00 give 10 and E8 03 give 1000.
+            If x2 > 0 Then n = Str(x2 * 256& + Val(n))
+            ' Str puts a leading space before non-negative numbers, and this strips it.
+            filewriter2.Write(Right(n, Len(n) - 1) + " ")
+            str1 = str1 + Right(n, Len(n) - 1) + " "
+a2:
+            x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+            If x2 = 58 Then
+                x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+                ' A REM takes the rest of the line, and a910 already writes the line break, so the
+                ' loop moves straight on to the next line header.
+                If x2 = 143 Then n = ":REM " : a910() : Continue Do
+                filewriter2.Write(":") : str1 = str1 + ":"
+            ElseIf x2 = 143 Then
+                n = "REM " : a910() : Continue Do
+            End If
+            ' Select uses the first case that matches. Bytes 1-6 go to the character path, and
+            ' only 7-10 reach "Is < 11".
+            Select Case x2
+                Case 0
+                    ' The quote count is reset so an unclosed string does not carry into the next
+                    ' line.
+                    filewriter2.WriteLine() : str1 = str1 + vbCrLf : isuni = 0 : Continue Do
+                Case Is > 31, 1 To 6
+                    GoTo a1
+                Case Is < 11
+                    a13 = 1
+                Case 11 : a400()
+                Case 12 : a440()
+                Case 13
+                    Exit Do
+                Case 14 : a500()
+                Case 15 : a540()
+                Case 16
+                    Exit Do
+                Case 17 To 26 : a600()
+                Case 27
+                    Exit Do
+                Case 28 : a660()  'integer
+                Case 29 : a720()
+                Case 30, 31
+                    a820()
+            End Select
+            GoTo a2
+a1:              'String for Commands
+            If x2 < 128 Then
+                If x2 = 34 Then isuni = isuni + 1
+                filewriter2.Write(x3) : str1 = str1 + x3
+            ElseIf x2 > 128 And x2 < 245 Then
+                ' An odd quote count means the byte is inside a string literal, so it is written
+                ' as a character and not expanded as a keyword.
+                If isuni / 2 <> Int(isuni / 2) Then
+                    filewriter2.Write(x3) : str1 = str1 + x3
+                Else
+                    ' The table index is the token byte minus 128, so byte 129 gives "END".
+                    filewriter2.Write(T(x2 - 128)) : str1 = str1 + T(x2 - 128)
+                End If
+            ElseIf x2 > 252 And x2 < 256 Then
+                x3 = Mid(x1, xx, 1) : xx = xx + 1 : y = Asc(x3)
+                ' A second byte below 129 has no table entry, so the file is treated as broken.
+                If y < 129 Then Exit Do
+                Select Case x2
+                    Case 253 : filewriter2.Write(T3(y - 128)) : str1 = str1 + T3(y - 128)
+                    Case 254 : filewriter2.Write(T4(y - 128)) : str1 = str1 + T4(y - 128)
+                    Case 255 : filewriter2.Write(T5(y - 128)) : str1 = str1 + T5(y - 128)
+                End Select
+            End If
+            GoTo a2
+        Loop
+        ' On failure the partial output file is deleted. The position given is one past the last
+        ' byte read.
+        filewriter2.Close()
+        Kill(out1)
+        str1 = "Error In file" + vbCrLf + "Position: " + xx.ToString
+        GWRead = str1
+        Exit Function
+    End Function
+
+    Private Sub a910() 'REM
+        x3 = Mid(x1, xx, 1) : xx = xx + 1
+        ' Byte 217 after the REM token marks a comment written with an apostrophe.
+        If x3 = Chr(217) Then n = "' "
+        filewriter2.Write(n) : str1 += n
+        If x3 = vbNullChar Then
+            filewriter2.WriteLine() : str1 += vbCrLf
+        Else
+            Do
+                x3 = Mid(x1, xx, 1) : xx = xx + 1
+                If Asc(x3) <= 0 Then Exit Do
+                filewriter2.Write(x3) : str1 += x3
+            Loop
+            filewriter2.WriteLine() : str1 += vbCrLf
+        End If
+    End Sub
+
+    Private Sub a400() '&O
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+        n = x2
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+        n = x2 * 256 + n
+        filewriter2.Write("&O" + Oct(n)) : str1 += "&O" + Oct(n)
+    End Sub
+
+
+    Private Sub a440() '&H
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+        n = x2
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+        n = x2 * 256 + n
+        filewriter2.Write("&H" + Hex(n)) : str1 += "&H" + Hex(n)
+    End Sub
+
+
+    Private Sub a500() 'Decimal
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Str(Asc(x3))
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
+        If x2 > 0 Then n = Str(x2 * 256 + Val(n))
+        filewriter2.Write(Right(n, Len(n) - 1)) : str1 += Right(n, Len(n) - 1)
+    End Sub
+
+
+    Private Sub a540() 'a=x
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Str(Asc(x3))
+        filewriter2.Write(Right(n, Len(n) - 1)) : str1 += Right(n, Len(n) - 1)
+    End Sub
+
+    Private Sub a600() 'Digit
+        n = Str(x2 - 17)
+        filewriter2.Write(Right(n, Len(n) - 1)) : str1 += Right(n, Len(n) - 1)
+    End Sub
+
+    Private Sub a660() 'Integer
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Asc(x3)
+        ' The value is little-endian, so bytes 2C 01 give 300.
+        x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Str(256 * Asc(x3) + n)
+        filewriter2.Write(Right(n, Len(n) - 1)) : str1 += Right(n, Len(n) - 1)
+    End Sub
+
+
+    Private Sub a720() 'single
+        Dim a4 As Integer, a1 As Integer, a3 As Integer
+        For a4 = 1 To 4
+            x3 = Mid(x1, xx, 1) : xx = xx + 1 : x(a4) = Asc(x3)
+        Next
+        z = ""
+        For a1 = 3 To 1 Step -1
+            y = x(a1)
+            For a3 = 7 To 0 Step -1
+                ' For a whole byte, y > 2^a3 - 1 means y >= 2^a3, so each byte becomes 8 bits,
+                ' high bit first.
+                If y > 2 ^ a3 - 1 Then z = z + "1" : y = y - 2 ^ a3 Else z = z + "0"
+            Next
+        Next
+        n = 1
+        z = Right$(z, 23)
+        For a4 = 1 To 23
+            n = n + Val(Mid$(z, a4, 1)) * 0.5 ^ a4
+        Next
+        ' Bytes 1-3 are the mantissa with an implied leading 1 and byte 4 is the exponent biased
+        ' by 129. Only the low 23 bits are used, so the top bit of byte 3 is left out. Example: 00
+        ' 00 20 84 gives 1.25 * 2^(132-129) = 10!.
+        n = Str(CSng(n * 2 ^ (x(4) - 129)))
+        filewriter2.Write(Right(n, Len(n) - 1) + "!") : str1 += Right(n, Len(n) - 1) + "!"
+    End Sub
+
+    Private Sub a820() 'double
+        Dim a4 As Integer, a1 As Integer, a3 As Integer
+        For a4 = 1 To 8
+            x3 = Mid(x1, xx, 1) : xx = xx + 1 : x(a4) = Asc(x3)
+        Next
+        z = ""
+        For a1 = 7 To 1 Step -1
+            y = x(a1)
+            For a3 = 7 To 0 Step -1
+                If y > 2 ^ a3 - 1 Then z = z + "1" : y = y - 2 ^ a3 Else z = z + "0"
+            Next
+        Next
+        n = 1
+        z = Right$(z, 55)
+        For a4 = 1 To 55
+            n = n + Val(Mid$(z, a4, 1)) * 0.5 ^ a4
+        Next
+        ' Same layout as the single-precision case, with 55 mantissa bits from bytes 7 down to 1
+        ' and the exponent in byte 8.
+        n = Str(n * 2 ^ (x(8) - 129))
+        filewriter2.Write(Right(n, Len(n) - 1) + "#") : str1 += Right(n, Len(n) - 1) + "#"
+    End Sub
+
+End Module
