@@ -22,7 +22,7 @@ Module toAsc
             "NU", "NU", "WRITE", "OPTION", "RANDOMIZE", "OPEN", "CLOSE", "LOAD",
             "MERGE", "SAVE", "COLOR", "CLS", "MOTOR", "BSAVE", "BLOAD", "SOUND",
             "BEEP", "PSET", "PRESET", "SCREEN", "KEY", "LOCATE", "NU", "TO", "THEN",
-            "TAB(", "STEP", "USR", "FN", "SPC", "NOT", "ERL", "ERR", "STRING$",
+            "TAB(", "STEP", "USR", "FN", "SPC(", "NOT", "ERL", "ERR", "STRING$",
             "USING", "INSTR", "'", "VARPTR", "CSRLIN", "POINT", "OFF", "INKEY$",
             "NU", "NU", "NU", "NU", "NU", "NU", "NU", ">", "=", "<", "+", "-", "*", "/",
             "^", "AND", "OR", "XOR", "EQV", "IMP", "MOD", "\"}
