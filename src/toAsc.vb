@@ -45,10 +45,11 @@ Module toAsc
             file1 = _file
             f1 = 0
             For a3 As Integer = Len(_file) To 1 Step -1
+                If InStr("\/", Mid(_file, a3, 1)) > 0 Then Exit For
                 If Mid(_file, a3, 1) = "." Then f1 = a3 : Exit For
             Next
-            ' Only the part after the last dot is dropped. With no dot, .ASC is appended to the
-            ' full name.
+            ' Only the part after the last dot of the name is dropped; the search stops at the
+            ' last path separator. With no dot, .ASC is appended to the full name.
             If f1 <> 0 Then file1 = Left(_file, f1 - 1)
             out1 = file1 + ".ASC"
         End If
