@@ -121,9 +121,7 @@ a2:
                 Case 15 : a540()
                 Case 16
                     Exit Do
-                Case 17 To 26 : a600()
-                Case 27
-                    Exit Do
+                Case 17 To 27 : a600()
                 Case 28 : a660()  'integer
                 Case 29 : a720()
                 Case 30, 31
