@@ -97,9 +97,9 @@ a2:
                 x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
                 ' A REM takes the rest of the line, and a910 already writes the line break, so the
                 ' loop moves straight on to the next line header.
-                If x2 = 143 Then n = ":REM " : a910() : Continue Do
+                If x2 = 143 And isuni / 2 = Int(isuni / 2) Then n = ":REM " : a910() : Continue Do
                 filewriter2.Write(":") : str1 = str1 + ":"
-            ElseIf x2 = 143 Then
+            ElseIf x2 = 143 And isuni / 2 = Int(isuni / 2) Then
                 n = "REM " : a910() : Continue Do
             End If
             ' Select uses the first case that matches. Bytes 1-6 go to the character path, and
@@ -132,9 +132,9 @@ a1:              'String for Commands
             If x2 < 128 Then
                 If x2 = 34 Then isuni = isuni + 1
                 filewriter2.Write(x3) : str1 = str1 + x3
-            ElseIf x2 > 128 And x2 < 245 Then
+            ElseIf x2 > 127 And (x2 < 245 Or isuni / 2 <> Int(isuni / 2)) Then
                 ' An odd quote count means the byte is inside a string literal, so it is written
-                ' as a character and not expanded as a keyword.
+                ' as a character, whatever its value, and not expanded as a keyword.
                 If isuni / 2 <> Int(isuni / 2) Then
                     filewriter2.Write(x3) : str1 = str1 + x3
                 Else

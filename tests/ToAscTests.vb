@@ -42,13 +42,14 @@ Public Class ToAscTests
             {10, 0, &H91, 32, 255, &H86, 40, &HEA, &H16, 41, 59, &HD2, &H13, 41},
             {20, 0, 65, &HE7, 12, 31, 0, &HE9, 11, 15, 0, &HE9, 15, 200, &HE9, 28, &HE8, 3, &HE9, 27},
             {30, 0, 66, &HE7, 29, 0, 0, 32, &H84, &HE9, 31, 0, 0, 0, 0, 0, 0, 32, &H82},
-            {40, 0, &H91, 32, 34, 72, &HE9, 34, 58, &H89, 32, 14, &HE8, 3},
+            {40, 0, &H91, 32, 34, 72, &HE9, &H80, &H8F, &HFF, 34, 58, &H89, 32, 14, &HE8, 3},
             {50, 0, &H8F, 32, 72, 73},
             {&HE8, 3, 58, &H8F, &HD9, 72, 73})
         AssertListing({"10 PRINT ABS(-5);SPC(2)",
                        "20 A=&H1F+&O17+200+1000+10",
                        "30 B=10!+2.5#",
-                       "40 PRINT ""H" & ChrW(233) & """:GOTO 1000",
+                       "40 PRINT ""H" & ChrW(233) & Text.Encoding.Default.GetString(New Byte() {128, 143, 255}) &
+                           """:GOTO 1000",
                        "50 REM HI",
                        "1000 ' HI"},
                       GWRead(first), Path.Combine(folder, "PROG.V1.ASC"))
