@@ -97,10 +97,10 @@ a2:
                 x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
                 ' A REM takes the rest of the line, and a910 already writes the line break, so the
                 ' loop moves straight on to the next line header.
-                If x2 = 143 And isuni / 2 = Int(isuni / 2) Then n = ":REM " : a910() : Continue Do
+                If x2 = 143 And isuni / 2 = Int(isuni / 2) Then n = ":REM" : a910() : Continue Do
                 filewriter2.Write(":") : str1 = str1 + ":"
             ElseIf x2 = 143 And isuni / 2 = Int(isuni / 2) Then
-                n = "REM " : a910() : Continue Do
+                n = "REM" : a910() : Continue Do
             End If
             ' Select uses the first case that matches. Bytes 1-6 go to the character path, and
             ' only 7-10 reach "Is < 11".
@@ -165,7 +165,7 @@ a1:              'String for Commands
     Private Sub a910() 'REM
         x3 = Mid(x1, xx, 1) : xx = xx + 1
         ' Byte 217 after the REM token marks a comment written with an apostrophe.
-        If x3 = Chr(217) Then n = "' "
+        If x3 = Chr(217) Then n = "' " Else If x3 <> vbNullChar Then n += x3
         filewriter2.Write(n) : str1 += n
         If x3 = vbNullChar Then
             filewriter2.WriteLine() : str1 += vbCrLf
