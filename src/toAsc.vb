@@ -244,7 +244,8 @@ a1:              'String for Commands
         Next
         ' Bytes 1-3 are the mantissa with an implied leading 1 and byte 4 is the exponent biased
         ' by 129. Only the low 23 bits are used, so the top bit of byte 3 is left out. Example: 00
-        ' 00 20 84 gives 1.25 * 2^(132-129) = 10!.
+        ' 00 20 84 gives 1.25 * 2^(132-129) = 10!. An exponent byte of 0 means the value 0.
+        If x(4) = 0 Then n = 0
         n = Str(CSng(n * 2 ^ (x(4) - 129)))
         filewriter2.Write(Right(n, Len(n) - 1) + "!") : str1 += Right(n, Len(n) - 1) + "!"
     End Sub
@@ -268,6 +269,7 @@ a1:              'String for Commands
         Next
         ' Same layout as the single-precision case, with 55 mantissa bits from bytes 7 down to 1
         ' and the exponent in byte 8.
+        If x(8) = 0 Then n = 0
         n = Str(n * 2 ^ (x(8) - 129))
         filewriter2.Write(Right(n, Len(n) - 1) + "#") : str1 += Right(n, Len(n) - 1) + "#"
     End Sub
