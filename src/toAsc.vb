@@ -67,6 +67,8 @@ Module toAsc
             Exit Function
         End If
         filewriter2 = My.Computer.FileSystem.OpenTextFileWriter(out1, False, System.Text.Encoding.Default)
+        ' A file that ends early or holds an unknown token is reported as broken, as below.
+        On Error GoTo a3
         Do
             x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
             x3 = Mid(x1, xx, 1) : xx = xx + 1
@@ -154,7 +156,8 @@ a1:              'String for Commands
             GoTo a2
         Loop
         ' On failure the partial output file is deleted. The position given is one past the last
-        ' byte read.
+        ' byte read, or, where the file ends early, one past the first missing byte.
+a3:              'Broken file
         filewriter2.Close()
         Kill(out1)
         str1 = "Error In file" + vbCrLf + "Position: " + xx.ToString

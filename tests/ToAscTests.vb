@@ -73,5 +73,10 @@ Public Class ToAscTests
         Dim file = Tokenized("BROKEN.BAS", {10, 0, &H81}, {20, 0, 16})
         Assert.Equal("Error In file" & vbCrLf & "Position: 13", GWRead(file))
         Assert.False(System.IO.File.Exists(Path.Combine(folder, "BROKEN.ASC")))
+
+        ' A file that ends inside an integer constant.
+        Dim cut = Save("CUT.BAS", {255, 1, 16, 10, 0, &H91, 32, 28, 44})
+        Assert.Equal("Error In file" & vbCrLf & "Position: 11", GWRead(cut))
+        Assert.False(System.IO.File.Exists(Path.Combine(folder, "CUT.ASC")))
     End Sub
 End Class
