@@ -97,12 +97,12 @@ a2:
             x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
             If x2 = 58 Then
                 x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
-                ' A REM takes the rest of the line, and a910 already writes the line break, so the
-                ' loop moves straight on to the next line header.
-                If x2 = 143 And isuni / 2 = Int(isuni / 2) Then n = ":REM" : a910() : Continue Do
+                ' A REM takes the rest of the line, and WriteRem already writes the line break, so
+                ' the loop moves straight on to the next line header.
+                If x2 = 143 And isuni / 2 = Int(isuni / 2) Then n = ":REM" : WriteRem() : Continue Do
                 filewriter2.Write(":") : str1 = str1 + ":"
             ElseIf x2 = 143 And isuni / 2 = Int(isuni / 2) Then
-                n = "REM" : a910() : Continue Do
+                n = "REM" : WriteRem() : Continue Do
             End If
             ' Select uses the first case that matches. Bytes 1-6 go to the character path, and
             ' only 7-10 reach "Is < 11".
@@ -115,19 +115,19 @@ a2:
                     GoTo a1
                 Case Is < 11
                     a13 = 1
-                Case 11 : a400()
-                Case 12 : a440()
+                Case 11 : WriteOctal()
+                Case 12 : WriteHex()
                 Case 13
                     Exit Do
-                Case 14 : a500()
-                Case 15 : a540()
+                Case 14 : WriteDecimal()
+                Case 15 : WriteByteValue()
                 Case 16
                     Exit Do
-                Case 17 To 27 : a600()
-                Case 28 : a660()  'integer
-                Case 29 : a720()
+                Case 17 To 27 : WriteDigit()
+                Case 28 : WriteInteger()
+                Case 29 : WriteSingle()
                 Case 30, 31
-                    a820()
+                    WriteDouble()
             End Select
             GoTo a2
 a1:              'String for Commands
@@ -165,7 +165,7 @@ a3:              'Broken file
         Exit Function
     End Function
 
-    Private Sub a910() 'REM
+    Private Sub WriteRem()
         x3 = Mid(x1, xx, 1) : xx = xx + 1
         ' Byte 217 after the REM token marks a comment written with an apostrophe.
         If x3 = Chr(217) Then n = "' " Else If x3 <> vbNullChar Then n += x3
@@ -182,7 +182,7 @@ a3:              'Broken file
         End If
     End Sub
 
-    Private Sub a400() '&O
+    Private Sub WriteOctal()
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
         n = x2
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
@@ -191,7 +191,7 @@ a3:              'Broken file
     End Sub
 
 
-    Private Sub a440() '&H
+    Private Sub WriteHex()
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
         n = x2
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
@@ -200,7 +200,7 @@ a3:              'Broken file
     End Sub
 
 
-    Private Sub a500() 'Decimal
+    Private Sub WriteDecimal()
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Str(Asc(x3))
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
         If x2 > 0 Then n = Str(x2 * 256 + Val(n))
@@ -208,17 +208,17 @@ a3:              'Broken file
     End Sub
 
 
-    Private Sub a540() 'a=x
+    Private Sub WriteByteValue()
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Str(Asc(x3))
         filewriter2.Write(Right(n, Len(n) - 1)) : str1 += Right(n, Len(n) - 1)
     End Sub
 
-    Private Sub a600() 'Digit
+    Private Sub WriteDigit()
         n = Str(x2 - 17)
         filewriter2.Write(Right(n, Len(n) - 1)) : str1 += Right(n, Len(n) - 1)
     End Sub
 
-    Private Sub a660() 'Integer
+    Private Sub WriteInteger()
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Asc(x3)
         ' The value is little-endian, so bytes 2C 01 give 300.
         x3 = Mid(x1, xx, 1) : xx = xx + 1 : n = Str(256 * Asc(x3) + n)
@@ -226,7 +226,7 @@ a3:              'Broken file
     End Sub
 
 
-    Private Sub a720() 'single
+    Private Sub WriteSingle()
         Dim a4 As Integer, a1 As Integer, a3 As Integer
         For a4 = 1 To 4
             x3 = Mid(x1, xx, 1) : xx = xx + 1 : x(a4) = Asc(x3)
@@ -253,7 +253,7 @@ a3:              'Broken file
         filewriter2.Write(Right(n, Len(n) - 1) + "!") : str1 += Right(n, Len(n) - 1) + "!"
     End Sub
 
-    Private Sub a820() 'double
+    Private Sub WriteDouble()
         Dim a4 As Integer, a1 As Integer, a3 As Integer
         For a4 = 1 To 8
             x3 = Mid(x1, xx, 1) : xx = xx + 1 : x(a4) = Asc(x3)
