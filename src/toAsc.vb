@@ -68,7 +68,7 @@ Module toAsc
         End If
         filewriter2 = My.Computer.FileSystem.OpenTextFileWriter(out1, False, System.Text.Encoding.Default)
         ' A file that ends early or holds an unknown token is reported as broken, as below.
-        On Error GoTo a3
+        On Error GoTo BrokenFile
         Do
             x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
             x3 = Mid(x1, xx, 1) : xx = xx + 1
@@ -93,7 +93,7 @@ Module toAsc
             ' Str puts a leading space before non-negative numbers, and this strips it.
             filewriter2.Write(Right(n, Len(n) - 1) + " ")
             str1 = str1 + Right(n, Len(n) - 1) + " "
-a2:
+NextToken:
             x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
             If x2 = 58 Then
                 x3 = Mid(x1, xx, 1) : xx = xx + 1 : x2 = Asc(x3)
@@ -112,7 +112,7 @@ a2:
                     ' line.
                     filewriter2.WriteLine() : str1 = str1 + vbCrLf : isuni = 0 : Continue Do
                 Case Is > 31, 1 To 6
-                    GoTo a1
+                    GoTo CharacterOrKeyword
                 Case Is < 11
                     a13 = 1
                 Case 11 : WriteOctal()
@@ -129,8 +129,8 @@ a2:
                 Case 30, 31
                     WriteDouble()
             End Select
-            GoTo a2
-a1:              'String for Commands
+            GoTo NextToken
+CharacterOrKeyword:
             If x2 < 128 Then
                 If x2 = 34 Then isuni = isuni + 1
                 filewriter2.Write(x3) : str1 = str1 + x3
@@ -153,11 +153,11 @@ a1:              'String for Commands
                     Case 255 : filewriter2.Write(T5(y - 128)) : str1 = str1 + T5(y - 128)
                 End Select
             End If
-            GoTo a2
+            GoTo NextToken
         Loop
         ' On failure the partial output file is deleted. The position given is one past the last
         ' byte read, or, where the file ends early, one past the first missing byte.
-a3:              'Broken file
+BrokenFile:
         filewriter2.Close()
         Kill(out1)
         str1 = "Error In file" + vbCrLf + "Position: " + xx.ToString
