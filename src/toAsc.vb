@@ -1,17 +1,14 @@
 Module toAsc
-    Private a, n, ofile, file1, x1, x3, z, out1, str1 As String
+    Private n, ofile, file1, x1, x3, z, out1, str1 As String
     Private T(116) As String, x(8) As Double, T3(6) As String, T4(30) As String, T5(37) As String,
         filewriter2 As IO.StreamWriter,
-        a13 As Integer, a2 As Integer, isuni As Integer, x2 As Integer, y As Double,
-        a3 As Integer, xx As Integer, f1 As Integer, tfix As Integer
-    Private _file As String
+        a13 As Integer, isuni As Integer, x2 As Integer, y As Double,
+        xx As Integer, f1 As Integer, tfix As Integer
 
     Public Function GWRead(ByVal InputFile As String) As String
         ' Module fields keep their values between calls, so the collected listing is cleared here
         ' before each run.
         str1 = ""
-
-        _file = InputFile
 
         T = New String() {"", "END", "FOR", "NEXT", "DATA", "INPUT", "DIM", "READ", "LET",
             "GOTO", "RUN", "IF", "RESTORE", "GOSUB", "RETURN", "REM", "STOP", "PRINT",
@@ -38,23 +35,21 @@ Module toAsc
             "LOC", "LOF"}
 
 
-        Dim b() As Byte
-        a2 = 1 : tfix = 0 : a13 = 0 : isuni = 0
+        tfix = 0 : a13 = 0 : isuni = 0
         out1 = ofile
         If ofile = "" Then
-            file1 = _file
+            file1 = InputFile
             f1 = 0
-            For a3 As Integer = Len(_file) To 1 Step -1
-                If InStr("\/", Mid(_file, a3, 1)) > 0 Then Exit For
-                If Mid(_file, a3, 1) = "." Then f1 = a3 : Exit For
+            For a3 As Integer = Len(InputFile) To 1 Step -1
+                If InStr("\/", Mid(InputFile, a3, 1)) > 0 Then Exit For
+                If Mid(InputFile, a3, 1) = "." Then f1 = a3 : Exit For
             Next
             ' Only the part after the last dot of the name is dropped; the search stops at the
             ' last path separator. With no dot, .ASC is appended to the full name.
-            If f1 <> 0 Then file1 = Left(_file, f1 - 1)
+            If f1 <> 0 Then file1 = Left(InputFile, f1 - 1)
             out1 = file1 + ".ASC"
         End If
-        b = My.Computer.FileSystem.ReadAllBytes(_file)
-        x1 = Text.Encoding.Default.GetString(b)
+        x1 = Text.Encoding.Default.GetString(My.Computer.FileSystem.ReadAllBytes(InputFile))
         xx = 1
         x3 = Mid(x1, xx, 1) : xx = xx + 1
         ' An unprotected binary file starts with byte 255, and a protected one starts with 254.
