@@ -62,7 +62,7 @@ Module toAsc
             End If
             Exit Function
         End If
-        fileWriter = My.Computer.FileSystem.OpenTextFileWriter(outputFile, False, System.Text.Encoding.Default)
+        fileWriter = My.Computer.FileSystem.OpenTextFileWriter(outputFile, False, Text.Encoding.Default)
         ' A file that ends early or holds an unknown token is reported as broken, as below.
         On Error GoTo BrokenFile
         Do
